@@ -6,7 +6,7 @@ Module VarsSubFunc
     ''' <summary>
     ''' With System32 under C:\Windows this gives C:\SierraDocs\WSDL_Pelleno\.
     ''' </summary>
-    Public mPathDocs As String = Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\WSDL_Pelleno\"
+    Public mPathDocs As String = Path.GetPathRoot(Environment.SystemDirectory + Path.DirectorySeparatorChar) + "SierraDocs\WSDL_Pelleno\"
     Public strDBName As String = "BDOpe_104869"
     Public dtPellenoAse As DataTable = New DataTable()
     Public dtPellenoSer As DataTable = New DataTable()
@@ -229,5 +229,13 @@ Module VarsSubFunc
             Next
         Next
         Return dt
+    End Function
+    ''' <summary>
+    ''' The column's value as a String, "" where it is DBNull.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension>
+    Public Function ReadString(rdr As SqlDataReader, index As Integer) As String
+        If rdr.IsDBNull(index) Then Return ""
+        Return rdr.GetValue(index).ToString
     End Function
 End Module

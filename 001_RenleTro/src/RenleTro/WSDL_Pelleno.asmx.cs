@@ -23,7 +23,7 @@ namespace RenleTro
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public void RequestClient(string query, string oficina)
         {
-            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\\WSDL_Pelleno\\Logs");
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs");
 
             string mIP;
             try
@@ -56,7 +56,7 @@ namespace RenleTro
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public void InsertHojaServicio(string tipoHojaServicio, string folioTicket, string fecha, string cliente, string asesor, string servicio, string horas, string trabajo, string importe, string nombreSolicitante, string sistema)
         {
-            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\\WSDL_Pelleno\\Logs");
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs");
 
             string mIP;
             try
@@ -89,7 +89,7 @@ namespace RenleTro
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public void RequestDataTables(string data)
         {
-            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\\WSDL_Pelleno\\Logs");
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs");
 
             string mIP;
             try
@@ -122,7 +122,7 @@ namespace RenleTro
         [ScriptMethod(ResponseFormat = ResponseFormat.Json)]
         public void ValidateFolioCliente(string folio, string cliente)
         {
-            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\\WSDL_Pelleno\\Logs");
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs");
 
             string mIP;
             try
@@ -177,7 +177,7 @@ namespace RenleTro
             try
             {
                 string sToday = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff");
-                System.IO.StreamWriter sW = new System.IO.StreamWriter(System.IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\\WSDL_Pelleno\\Logs\\WSDL_Pelleno.log", true);
+                System.IO.StreamWriter sW = new System.IO.StreamWriter(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs\\WSDL_Pelleno.log", true);
                 sW.WriteLine(sToday + " >> /> SessionID: " + sGUID + " -- " + mIp.PadLeft(16, ' ') + " -- " + strP + " -- " + strW);
                 sW.Close();
             }

@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="WSDL_Pelleno.asmx.cs" Class="RenleTro.WSDL_Pelleno" %>
