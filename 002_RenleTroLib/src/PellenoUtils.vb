@@ -28,6 +28,7 @@ Public Class PellenoUtils
 
             If DatabaseExists(strDBName) = False Then
                 strDBName = "BDOpe_" & mStrSqlLic & "_" & (DateTime.Now.Year - 1).ToString
+                mStrBDOpeConn = "Server=" & mStrSvrPellenoSQL & ";uid=" & "sa" & ";pwd=" & "YOUR_PASSWORD" & ";database=" & strDBName & ";Connection Timeout=30"
                 If DatabaseExists(strDBName) = False Then
                     GoTo ErrOut
                 End If
