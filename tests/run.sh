@@ -5,7 +5,7 @@ set -uo pipefail
 cd "$(dirname "$0")/.."
 bash start.sh || exit 1
 status=0
-for t in tests/RenleTro.Tests; do
+for t in tests/RenleTro.Tests tests/RenleTroLib.Tests; do
   MONO_IOMAP=all dotnet test "$t" -nologo || status=1
 done
 bash start.sh stop
