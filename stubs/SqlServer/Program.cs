@@ -51,7 +51,7 @@ class Session
         while (true)
         {
             TcpClient client = listener.AcceptTcpClient();
-            new Thread(() => { try { new Session(client.GetStream()).Serve(); } catch (IOException) { } client.Close(); }).Start();
+            new Thread(() => { try { new Session(client.GetStream()).Serve(); } catch (Exception) { } client.Close(); }).Start();
         }
     }
 
@@ -173,9 +173,8 @@ class Session
     static object ReadValue(byte[] d, ref int p)
     {
         byte type = d[p++];
-        if (type == 0xE7 || type == 0xA7 || type == 0xEF || type == 0xAF) // (n)varchar, (n)char
+        if (type == 0xE7) // nvarchar, nvarchar(max) in chunks
         {
-            var text = type == 0xE7 || type == 0xEF ? Encoding.Unicode : Encoding.Latin1;
             bool plp = BitConverter.ToUInt16(d, p) == 0xFFFF;
             p += 7;
             if (!plp)
@@ -184,7 +183,7 @@ class Session
                 p += 2;
                 if (length == 0xFFFF) return null;
                 p += length;
-                return text.GetString(d, p - length, length);
+                return Encoding.Unicode.GetString(d, p - length, length);
             }
             if (BitConverter.ToUInt64(d, p) == ulong.MaxValue) { p += 8; return null; }
             var chunks = new MemoryStream();
@@ -192,26 +191,24 @@ class Session
             {
                 int chunk = BitConverter.ToInt32(d, p);
                 p += 4;
-                if (chunk == 0) return text.GetString(chunks.ToArray());
+                if (chunk == 0) return Encoding.Unicode.GetString(chunks.ToArray());
                 chunks.Write(d, p, chunk);
                 p += chunk;
             }
         }
         p++; // the fixed types' maximum length
         int scale = 0;
-        if (type == 0x6A || type == 0x6C) { scale = d[p + 1]; p += 2; }
+        if (type == 0x6C) { scale = d[p + 1]; p += 2; }
         int len = d[p++];
         p += len;
         if (len == 0) return null;
         int at = p - len;
         switch (type)
         {
-            case 0x26: return len == 1 ? d[at] : len == 2 ? BitConverter.ToInt16(d, at) : len == 4 ? BitConverter.ToInt32(d, at) : BitConverter.ToInt64(d, at);
-            case 0x68: return d[at] != 0 ? 1 : 0;
-            case 0x6D: return len == 4 ? BitConverter.ToSingle(d, at) : BitConverter.ToDouble(d, at);
+            case 0x26: return len == 4 ? BitConverter.ToInt32(d, at) : BitConverter.ToInt64(d, at);
             case 0x6F: // datetime: days since 1900 and 1/300 seconds
                 return new DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(d, at)).AddMilliseconds(BitConverter.ToUInt32(d, at + 4) * 10 / 3.0).ToString("yyyy-MM-dd HH:mm:ss.fff");
-            case 0x6A: case 0x6C:
+            case 0x6C: // decimal: sign and magnitude
                 var magnitude = new BigInteger(new ReadOnlySpan<byte>(d, at + 1, len - 1), true);
                 return (double)magnitude / Math.Pow(10, scale) * (d[at] == 1 ? 1 : -1);
         }
