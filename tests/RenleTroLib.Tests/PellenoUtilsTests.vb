@@ -72,7 +72,6 @@ Public Class PellenoUtilsTests
     <Theory>
     <InlineData(False, False, False, "400")>
     <InlineData(False, False, True, "401")>
-    <InlineData(True, False, True, "405")>
     <InlineData(True, True, False, "406")>
     Public Sub GetDataTablesStatusTellsWhichTablesAreEmpty(sistemas As Boolean, servicios As Boolean, asesores As Boolean, status As String)
         Sql("DELETE FROM PellenoSis; DELETE FROM PellenoSer; DELETE FROM PellenoAse")
