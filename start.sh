@@ -1,8 +1,9 @@
 #!/usr/bin/env bash
-# Builds and starts the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1,14330 with the schema
-# of BDPelleno and of this year's operational database, then any T-SQL scripts given as arguments;
-# copies Url.txt to /SierraDocs/WSDL_Pelleno/; starts fastcgi-mono-server4 on the web root behind
-# nginx on 127.0.0.1:8080. They keep running; `bash start.sh stop` stops them.
+# Builds and starts the SQL Server stand-in (stubs/SqlServer) on 127.0.0.1,14330, its sa password
+# line 4 of Url.txt, with the schema of BDPelleno and of this year's operational database, then
+# any T-SQL scripts given as arguments; copies Url.txt to /SierraDocs/WSDL_Pelleno/; starts
+# fastcgi-mono-server4 on the web root behind nginx on 127.0.0.1:8080. They keep running;
+# `bash start.sh stop` stops them.
 set -euo pipefail
 cd "$(dirname "$0")"
 run=$PWD/.run
@@ -19,7 +20,7 @@ licence=$(sed -n 2p 002_RenleTroLib/Url.txt | tr -d '\r')
 ope=BDOpe_${licence}_$(date +%Y)
 printf 'CREATE DATABASE %s\nGO\nUSE %s\nGO\n' "$ope" "$ope" | cat - 002_RenleTroLib/sql/BDOpe.sql > "$run/BDOpe.sql"
 rm -rf "$run/data"
-nohup dotnet "$run/SqlServer/SqlServer.dll" 14330 "$run/data" 002_RenleTroLib/sql/BDPelleno.sql "$run/BDOpe.sql" "$@" \
+MSSQL_SA_PASSWORD=$(sed -n 4p 002_RenleTroLib/Url.txt | tr -d '\r') nohup dotnet "$run/SqlServer/SqlServer.dll" 14330 "$run/data" 002_RenleTroLib/sql/BDPelleno.sql "$run/BDOpe.sql" "$@" \
   > "$run/SqlServer.log" 2>&1 &
 echo $! > "$run/SqlServer.pid"
 until grep -q 127.0.0.1 "$run/SqlServer.log"; do

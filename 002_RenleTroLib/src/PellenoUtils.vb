@@ -28,7 +28,7 @@ Public Class PellenoUtils
 
             If DatabaseExists(strDBName) = False Then
                 strDBName = "BDOpe_" & mStrSqlLic & "_" & (DateTime.Now.Year - 1).ToString
-                mStrBDOpeConn = "Server=" & mStrSvrPellenoSQL & ";uid=" & "sa" & ";pwd=" & "YOUR_PASSWORD" & ";database=" & strDBName & ";Connection Timeout=30"
+                mStrBDOpeConn = "Server=" & mStrSvrPellenoSQL & ";uid=" & mStrSqlUsr & ";pwd=" & mStrSqlPas & ";database=" & strDBName & ";Connection Timeout=30"
                 If DatabaseExists(strDBName) = False Then
                     GoTo ErrOut
                 End If
@@ -161,6 +161,7 @@ ErrOut:
 
         Catch ex As Exception
             WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 204 " & vbNewLine & ex.Message)
+            output = New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(New ClientDataJSON With {.status = "204", .query = strQry, .oficina = strOficina}, Newtonsoft.Json.Formatting.Indented)))
         End Try
 
         Return output
@@ -312,7 +313,7 @@ ErrOut:
 
             If DatabaseExists(strDBName) = False Then
                 strDBName = "BDOpe_" & mStrSqlLic & "_" & ((Date.Now.Year) - 1).ToString
-                mStrBDOpeConn = "Server=" & mStrSvrPellenoSQL & ";uid=" & "sa" & ";pwd=" & "YOUR_PASSWORD" & ";database=" & strDBName & ";Connection Timeout=30"
+                mStrBDOpeConn = "Server=" & mStrSvrPellenoSQL & ";uid=" & mStrSqlUsr & ";pwd=" & mStrSqlPas & ";database=" & strDBName & ";Connection Timeout=30"
                 If DatabaseExists(strDBName) = False Then
                     mStrFolCom = String.Empty
                     strMsg = "Base de datos no encontrada. Comuniquese a Soporte Zentrix."

@@ -107,12 +107,11 @@ Module VarsSubFunc
     Public Sub WriteLog(strW As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
-            Dim w As IO.StreamWriter
-            w = New IO.StreamWriter(mPathLogs + "WSDL_Pelleno.log", True)
-            ' Logging never throws. A missing Logs folder, or mIp or mStrGUID still Nothing, loses
-            ' the line silently.
-            w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
-            w.Close()
+            Using w As New IO.StreamWriter(mPathLogs + "WSDL_Pelleno.log", True)
+                ' Logging never throws. A missing Logs folder, or mIp or mStrGUID still Nothing, loses
+                ' the line silently.
+                w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
+            End Using
         Catch ex As Exception
 
         End Try
@@ -120,10 +119,9 @@ Module VarsSubFunc
     Public Sub WriteErrLog(strW As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
-            Dim w As IO.StreamWriter
-            w = New IO.StreamWriter(mPathLogs + "WSDL_Pelleno_Errors.log", True)
-            w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
-            w.Close()
+            Using w As New IO.StreamWriter(mPathLogs + "WSDL_Pelleno_Errors.log", True)
+                w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
+            End Using
         Catch ex As Exception
 
         End Try
@@ -155,7 +153,7 @@ Module VarsSubFunc
             Dim sqlCmd As SqlCommand
             Dim hasRows As Boolean
 
-            connectionString = "Server=" + mStrSvrPellenoSQL + ";uid=sa;pwd=YOUR_PASSWORD"
+            connectionString = "Server=" + mStrSvrPellenoSQL + ";uid=" + mStrSqlUsr + ";pwd=" + mStrSqlPas
             sqlStr = "select name from master.sys.databases where name=@name"
             Dim sqlConn As New SqlConnection(connectionString)
             sqlCmd = New SqlCommand(sqlStr, sqlConn)
@@ -177,8 +175,8 @@ Module VarsSubFunc
             If File.Exists(mPathDocs + "\Url.txt") Then
                 Dim strLines() As String
                 strLines = File.ReadAllLines(mPathDocs + "\Url.txt")
-                ' Url.txt needs at least two lines: server first, then licence. With only one line
-                ' the server fields are already set when the index error is caught and False is
+                ' Url.txt needs four lines: server, licence, SQL user and password. With fewer lines
+                ' the fields read so far are already set when the index error is caught and False is
                 ' returned.
                 mStrSvrPellenoSQL = strLines(0)
                 mStrSQLSvr = mStrSvrPellenoSQL
@@ -188,10 +186,10 @@ Module VarsSubFunc
                 ' The operational database name joins the licence and the current year, so licence
                 ' line "77" gives "BDOpe_77_" followed by the year, and the name changes when the
                 ' year turns over.
-                mStrBDOpeConn = "Server=" + mStrSvrPellenoSQL + ";uid=sa;pwd=YOUR_PASSWORD;database=" + mStrBDOpe + ";Connection Timeout=30"
-                mStrBDPellenoConn = "Server=" + mStrSvrPellenoSQL + ";uid=sa;pwd=YOUR_PASSWORD;database=BDPelleno;Connection Timeout=30"
-                mStrSqlUsr = "sa"
-                mStrSqlPas = "YOUR_PASSWORD"
+                mStrSqlUsr = strLines(2)
+                mStrSqlPas = strLines(3)
+                mStrBDOpeConn = "Server=" + mStrSvrPellenoSQL + ";uid=" + mStrSqlUsr + ";pwd=" + mStrSqlPas + ";database=" + mStrBDOpe + ";Connection Timeout=30"
+                mStrBDPellenoConn = "Server=" + mStrSvrPellenoSQL + ";uid=" + mStrSqlUsr + ";pwd=" + mStrSqlPas + ";database=BDPelleno;Connection Timeout=30"
                 Return True
             Else
                 Return False

@@ -1,6 +1,7 @@
 // A stand-in for SQL Server, which can't be had here: it speaks TDS 7.4 on 127.0.0.1 to the
 // project's SqlClient code and hands the SQL to SQLite, one SQLite file a database in the data
-// folder. It knows only the T-SQL that the project sends. No encryption and no password check.
+// folder. It knows only the T-SQL that the project sends. No encryption; the one login is sa, with
+// the password in the environment variable MSSQL_SA_PASSWORD.
 // Usage: SqlServer <port> <data folder> [script.sql ...]; the scripts run at start.
 using System;
 using System.Collections.Generic;
@@ -24,6 +25,7 @@ class Session
 {
     static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
     public static string DataDir;
+    static readonly string SaPassword = Environment.GetEnvironmentVariable("MSSQL_SA_PASSWORD");
     Stream stream;
     int packetSize = 4096;
     string db = "master", loginDb = "master";
@@ -132,9 +134,24 @@ class Session
 
     static string Text(byte[] d, int at) => Encoding.Unicode.GetString(d, BitConverter.ToUInt16(d, at), BitConverter.ToUInt16(d, at + 2) * 2);
 
+    // LOGIN7 sends the password with each byte's nibbles swapped and then XORed with 0xA5.
+    static string Password(byte[] d)
+    {
+        byte[] b = new byte[BitConverter.ToUInt16(d, 46) * 2];
+        Array.Copy(d, BitConverter.ToUInt16(d, 44), b, 0, b.Length);
+        for (int i = 0; i < b.Length; i++) { int x = b[i] ^ 0xA5; b[i] = (byte)((x << 4) | (x >> 4)); }
+        return Encoding.Unicode.GetString(b);
+    }
+
     bool Login(byte[] d)
     {
         packetSize = BitConverter.ToInt32(d, 8);
+        if (Text(d, 40) != "sa" || Password(d) != SaPassword)
+        {
+            ErrorToken(18456, 14, "Login failed for user '" + Text(d, 40) + "'.");
+            Done(0xFD, 2, 0);
+            return false;
+        }
         string name = Text(d, 68);
         if (name == "") name = "master";
         if (!Exists(name))

@@ -3,12 +3,14 @@ using Xunit;
 
 public class EncryptionTests
 {
-    [Fact]
-    public void DecryptGivesBackWhatEncryptWroteWithTheSamePassword()
+    [Theory]
+    [InlineData("folio 00001234")]
+    [InlineData("Peña, Mérida")]
+    public void DecryptGivesBackWhatEncryptWroteWithTheSamePassword(string text)
     {
-        string sealedText = Encryption.Encrypt("folio 00001234", "clave");
+        string sealedText = Encryption.Encrypt(text, "clave");
 
-        Assert.NotEqual("folio 00001234", sealedText);
-        Assert.Equal("folio 00001234", Encryption.Decrypt(sealedText, "clave"));
+        Assert.NotEqual(text, sealedText);
+        Assert.Equal(text, Encryption.Decrypt(sealedText, "clave"));
     }
 }

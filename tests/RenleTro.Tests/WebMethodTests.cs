@@ -19,7 +19,7 @@ public class WebMethodTests
 
     static void Sql(string sql, params object[] values)
     {
-        using (var connection = new SqlConnection("Server=" + Settings[0] + ";uid=sa;pwd=YOUR_PASSWORD;database=BDPelleno"))
+        using (var connection = new SqlConnection("Server=" + Settings[0] + ";uid=" + Settings[2] + ";pwd=" + Settings[3] + ";database=BDPelleno"))
         using (var command = new SqlCommand(sql, connection))
         {
             for (int i = 0; i < values.Length; i++) command.Parameters.AddWithValue("@p" + i, values[i]);
@@ -91,7 +91,7 @@ public class WebMethodTests
 
         Assert.Equal("200", (string)answer["status"]);
         Assert.Equal("5" + ticket.PadLeft(8, '0'), (string)answer["folioHojaServicio"]);
-        using (var connection = new SqlConnection("Server=" + Settings[0] + ";uid=sa;pwd=YOUR_PASSWORD;database=BDPelleno"))
+        using (var connection = new SqlConnection("Server=" + Settings[0] + ";uid=" + Settings[2] + ";pwd=" + Settings[3] + ";database=BDPelleno"))
         using (var command = new SqlCommand("SELECT PellenoHse_Nom, PellenoHse_NomSis, PellenoHse_Tra, PellenoHse_Imp FROM PellenoHse WHERE PellenoHse_Cve = @p0", connection))
         {
             command.Parameters.AddWithValue("@p0", "5" + ticket.PadLeft(8, '0'));

@@ -7,7 +7,7 @@ Public Class PellenoUtilsTests
     Shared ReadOnly Settings As String() = File.ReadAllLines(UrlTxt)
 
     Shared Sub Sql(text As String, ParamArray values As Object())
-        Using connection As New SqlConnection("Server=" & Settings(0) & ";uid=sa;pwd=YOUR_PASSWORD;database=BDPelleno"),
+        Using connection As New SqlConnection("Server=" & Settings(0) & ";uid=" & Settings(2) & ";pwd=" & Settings(3) & ";database=BDPelleno"),
               command As New SqlCommand(text, connection)
             For i = 0 To values.Length - 1
                 command.Parameters.AddWithValue("@p" & i, values(i))
@@ -103,10 +103,21 @@ Public Class PellenoUtilsTests
         End Try
         Client(lastYear, "00098", "Mercado Zacatecas", "001")
         Try
-            File.WriteAllLines(UrlTxt, {Settings(0), "999"})
+            File.WriteAllLines(UrlTxt, {Settings(0), "999", Settings(2), Settings(3)})
             Dim result = Answer(New PellenoUtils().SeekClient("Zacatecas", "1", "127.0.0.1", "test"))
             Assert.Equal("200", CStr(result("status")))
             Assert.Equal("00098", CStr(result("clientes")(0)("id")))
+        Finally
+            File.WriteAllLines(UrlTxt, Settings)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SeekClientLogsInWithTheUserAndPasswordOfUrlTxt()
+        Client(ThisYear, "00099", "Ferreteria Colima", "001")
+        Try
+            File.WriteAllLines(UrlTxt, {Settings(0), Settings(1), Settings(2), "otra clave"})
+            Assert.NotEqual("200", CStr(Answer(New PellenoUtils().SeekClient("Colima", "1", "127.0.0.1", "test"))("status")))
         Finally
             File.WriteAllLines(UrlTxt, Settings)
         End Try

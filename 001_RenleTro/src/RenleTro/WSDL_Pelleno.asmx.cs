@@ -177,9 +177,8 @@ namespace RenleTro
             try
             {
                 string sToday = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff");
-                System.IO.StreamWriter sW = new System.IO.StreamWriter(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs\\WSDL_Pelleno.log", true);
-                sW.WriteLine(sToday + " >> /> SessionID: " + sGUID + " -- " + mIp.PadLeft(16, ' ') + " -- " + strP + " -- " + strW);
-                sW.Close();
+                using (System.IO.StreamWriter sW = new System.IO.StreamWriter(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs\\WSDL_Pelleno.log", true))
+                    sW.WriteLine(sToday + " >> /> SessionID: " + sGUID + " -- " + mIp.PadLeft(16, ' ') + " -- " + strP + " -- " + strW);
             }
             catch
             {
@@ -197,7 +196,7 @@ namespace RenleTro
         public static string Encrypt(string text, string password)
         {
             // Byte Array Initialization
-            byte[] utfData = Encoding.ASCII.GetBytes(text);
+            byte[] utfData = Encoding.UTF8.GetBytes(text);
             byte[] key = new byte[32];
             Array.Copy(new MD5CryptoServiceProvider().ComputeHash(Encoding.ASCII.GetBytes(password)), 0, key, 0, 16);
             Array.Copy(key, 0, key, 15, 16);
@@ -230,7 +229,7 @@ namespace RenleTro
 
             // Return the decrypted data in a string
             string sR;
-            sR = Encoding.ASCII.GetString(cTransform.TransformFinalBlock(encrData, 0, encrData.Length));
+            sR = Encoding.UTF8.GetString(cTransform.TransformFinalBlock(encrData, 0, encrData.Length));
             return sR;
         }
     }
