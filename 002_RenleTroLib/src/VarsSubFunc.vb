@@ -107,9 +107,9 @@ Module VarsSubFunc
     Public Sub WriteLog(strW As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
+            ' Logging never throws. A missing Logs folder, or mIp or mStrGUID still Nothing, loses
+            ' the line silently.
             Using w As New IO.StreamWriter(mPathLogs + "WSDL_Pelleno.log", True)
-                ' Logging never throws. A missing Logs folder, or mIp or mStrGUID still Nothing, loses
-                ' the line silently.
                 w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
             End Using
         Catch ex As Exception
