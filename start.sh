@@ -14,13 +14,13 @@ stop() {
 stop
 [ "${1:-}" = stop ] && exit 0
 mkdir -p "$run"
-dotnet build 001_RenleTro/src/RenleTro.csproj -v q -nologo
+dotnet build RenleTro/RenleTro.csproj -v q -nologo
 dotnet build stubs/SqlServer -v q -nologo -o "$run/SqlServer"
-licence=$(sed -n 2p 002_RenleTroLib/Url.txt | tr -d '\r')
+licence=$(sed -n 2p RenleTro_Lib/Url.txt | tr -d '\r')
 ope=BDOpe_${licence}_$(date +%Y)
-printf 'CREATE DATABASE %s\nGO\nUSE %s\nGO\n' "$ope" "$ope" | cat - 002_RenleTroLib/sql/BDOpe.sql > "$run/BDOpe.sql"
+printf 'CREATE DATABASE %s\nGO\nUSE %s\nGO\n' "$ope" "$ope" | cat - RenleTro_Lib/sql/BDOpe.sql > "$run/BDOpe.sql"
 rm -rf "$run/data"
-MSSQL_SA_PASSWORD=$(sed -n 4p 002_RenleTroLib/Url.txt | tr -d '\r') nohup dotnet "$run/SqlServer/SqlServer.dll" 14330 "$run/data" 002_RenleTroLib/sql/BDPelleno.sql "$run/BDOpe.sql" "$@" \
+MSSQL_SA_PASSWORD=$(sed -n 4p RenleTro_Lib/Url.txt | tr -d '\r') nohup dotnet "$run/SqlServer/SqlServer.dll" 14330 "$run/data" RenleTro_Lib/sql/BDPelleno.sql "$run/BDOpe.sql" "$@" \
   > "$run/SqlServer.log" 2>&1 &
 echo $! > "$run/SqlServer.pid"
 until grep -q 127.0.0.1 "$run/SqlServer.log"; do
@@ -28,12 +28,12 @@ until grep -q 127.0.0.1 "$run/SqlServer.log"; do
   sleep 0.2
 done
 mkdir -p /SierraDocs/WSDL_Pelleno
-cp 002_RenleTroLib/Url.txt /SierraDocs/WSDL_Pelleno/Url.txt
+cp RenleTro_Lib/Url.txt /SierraDocs/WSDL_Pelleno/Url.txt
 export MONO_IOMAP=all
-nohup fastcgi-mono-server4 /applications=/:"$PWD/001_RenleTro/src/RenleTro" /socket=tcp:127.0.0.1:9000 \
+nohup fastcgi-mono-server4 /applications=/:"$PWD/RenleTro" /socket=tcp:127.0.0.1:9000 \
   > "$run/fastcgi.log" 2>&1 &
 echo $! > "$run/fastcgi.pid"
-nginx -c "$PWD/001_RenleTro/nginx.conf" -p "$run/"
+nginx -c "$PWD/nginx.conf" -p "$run/"
 for _ in $(seq 60); do
   curl -sf -o /dev/null 'http://127.0.0.1:8080/WSDL_Pelleno.asmx?wsdl' && break
   sleep 1

@@ -98,7 +98,7 @@ Public Class PellenoUtilsTests
         Dim lastYear = "BDOpe_999_" & (Now.Year - 1)
         Try
             Sql("CREATE DATABASE " & lastYear & vbLf & "GO" & vbLf & "USE " & lastYear & vbLf & "GO" & vbLf &
-                File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../002_RenleTroLib/sql/BDOpe.sql")))
+                File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../RenleTro_Lib/sql/BDOpe.sql")))
         Catch ex As SqlException When ex.Number = 1801
         End Try
         Client(lastYear, "00098", "Mercado Zacatecas", "001")
