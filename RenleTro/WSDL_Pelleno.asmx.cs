@@ -172,13 +172,13 @@ namespace RenleTro
         #endregion
 
         #region WriteRequestLog
-        public void WriteRequestLog(string strP, string strW, string mIp, string sGUID)
+        public void WriteRequestLog(string strMethod, string strParams, string mIp, string sGUID)
         {
             try
             {
                 string sToday = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff");
                 using (System.IO.StreamWriter sW = new System.IO.StreamWriter(System.IO.Path.GetPathRoot(Environment.SystemDirectory + System.IO.Path.DirectorySeparatorChar) + "SierraDocs\\WSDL_Pelleno\\Logs\\WSDL_Pelleno.log", true))
-                    sW.WriteLine(sToday + " >> /> SessionID: " + sGUID + " -- " + mIp.PadLeft(16, ' ') + " -- " + strP + " -- " + strW);
+                    sW.WriteLine(sToday + " >> /> SessionID: " + sGUID + " -- " + mIp.PadLeft(16, ' ') + " -- " + strMethod + " -- " + strParams);
             }
             catch
             {

@@ -6,20 +6,20 @@ Public Class PellenoUtils
 
         Dim output As New IO.MemoryStream
 
-        Dim dT As New DataTable
-        Dim oT As New DataTable
-        Dim qT As New DataTable
+        Dim dtClientes As New DataTable
+        Dim dtOficinas As New DataTable
+        Dim dtResult As New DataTable
         Dim strSql As String
 
         Try
 
-            Dim mStrStaus As String = String.Empty
+            Dim mStrStatus As String = String.Empty
 
             mIp = stIp
             mStrGUID = stGUID
 
             If GetUrlTxtData() = False Then
-                mStrStaus = "403"
+                mStrStatus = "403"
                 WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 403 - URL.txt Error!!")
                 GoTo ErrOut
             End If
@@ -73,13 +73,13 @@ Public Class PellenoUtils
 
                     Using xAdapter As New SqlDataAdapter(strSql, sqlConnection)
                         xAdapter.SelectCommand.Parameters.AddWithValue("@qry", strQry)
-                        xAdapter.Fill(qT)
+                        xAdapter.Fill(dtResult)
                     End Using
 
                     sqlConnection.Close()
 
-                    If qT.Rows.Count = 0 Then
-                        mStrStaus = "201"
+                    If dtResult.Rows.Count = 0 Then
+                        mStrStatus = "201"
                         GoTo ErrOut
                     End If
 
@@ -93,26 +93,26 @@ Public Class PellenoUtils
 
                         qOfi = qOfi.Remove(qOfi.Length - 4, 4) & " OR oficina LIKE '000'"
 
-                        Dim itemsFound() As DataRow = qT.Select(qOfi, "nomFiscal ASC")
+                        Dim itemsFound() As DataRow = dtResult.Select(qOfi, "nomFiscal ASC")
 
                         If itemsFound.Length > 0 Then
-                            dT = itemsFound.CopyToDataTable()
+                            dtClientes = itemsFound.CopyToDataTable()
                         End If
 
-                        mStrStaus = "200"
+                        mStrStatus = "200"
                     Catch ex As Exception
-                        mStrStaus = "415"
+                        mStrStatus = "415"
                         WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 415 " & vbNewLine & ex.Message)
                     End Try
 
                 End Using
 
             Catch ex As Exception
-                mStrStaus = "404"
+                mStrStatus = "404"
                 WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 404 " & vbNewLine & ex.Message)
             End Try
 
-            If mStrStaus = "200" Then
+            If mStrStatus = "200" Then
                 Try
 
                     connectionString = "Server=" & mStrSQLSvr & ";uid=" & mStrSqlUsr & ";pwd=" & mStrSqlPas & ";database=BDPelleno"
@@ -131,7 +131,7 @@ ORDER BY
 "
 
                         Using xAdapter As New SqlDataAdapter(strSql, sqlConnection)
-                            xAdapter.Fill(oT)
+                            xAdapter.Fill(dtOficinas)
                         End Using
 
                         sqlConnection.Close()
@@ -139,7 +139,7 @@ ORDER BY
                     End Using
 
                 Catch ex As Exception
-                    mStrStaus = "405"
+                    mStrStatus = "405"
                     WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 405 " & vbNewLine & ex.Message)
                 End Try
 
@@ -147,11 +147,11 @@ ORDER BY
 
 ErrOut:
             Dim info As New ClientDataJSON With {
-                .status = mStrStaus,
+                .status = mStrStatus,
                 .query = strQry,
-                .count = dT.Rows.Count,
-                .clientes = dT,
-                .oficinas = oT,
+                .count = dtClientes.Rows.Count,
+                .clientes = dtClientes,
+                .oficinas = dtOficinas,
                 .oficina = strOficina
             }
 
@@ -202,7 +202,7 @@ ErrOut:
         Dim strClieSerPoliza As String = String.Empty
 
         Dim strSerActualizacion As String = String.Empty
-        Dim strStaus As String
+        Dim strStatus As String
         Dim strTrab As String
 
         Dim mStrNomSol As String
@@ -221,7 +221,7 @@ ErrOut:
                 mStrTipHojSer = tipoHojaServicio
             Else
                 mStrFolCom = String.Empty
-                strStaus = "416"
+                strStatus = "416"
                 strMsg = "Error Tipo Hoja Servicio."
                 WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 416 - Error Tipo Hoja Servicio!!")
                 GoTo ErrOut
@@ -264,14 +264,14 @@ ErrOut:
         Try
 
             strMsg = ""
-            strStaus = "200"
+            strStatus = "200"
 
             mIp = ip
             mStrGUID = stGUID
 
             If GetUrlTxtData() = False Then
                 mStrFolCom = String.Empty
-                strStaus = "403"
+                strStatus = "403"
                 strMsg = "URL.txt Error."
                 WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 403 - URL.txt Error!!")
                 GoTo ErrOut
@@ -281,7 +281,7 @@ ErrOut:
 
             If IsDate(fecha) = False Then
                 strMsg = "Campo fecha invalido."
-                strStaus = "409"
+                strStatus = "409"
                 GoTo ErrOut
             End If
 
@@ -289,7 +289,7 @@ ErrOut:
 
             If IsNumeric(horas) = False Then
                 strMsg = "Campo horas invalido."
-                strStaus = "410"
+                strStatus = "410"
                 GoTo ErrOut
             End If
 
@@ -297,7 +297,7 @@ ErrOut:
 
             If IsNumeric(importe) = False Then
                 strMsg = "Campo importe invalido."
-                strStaus = "411"
+                strStatus = "411"
                 GoTo ErrOut
             End If
 
@@ -317,7 +317,7 @@ ErrOut:
                 If DatabaseExists(strDBName) = False Then
                     mStrFolCom = String.Empty
                     strMsg = "Base de datos no encontrada. Comuniquese a Soporte Zentrix."
-                    strStaus = "401"
+                    strStatus = "401"
                     GoTo ErrOut
                 End If
             End If
@@ -375,7 +375,7 @@ WHERE
                     Else
                         mStrFolCom = String.Empty
                         strMsg = "No se encontro cliente. Comuniquese a Soporte Zentrix."
-                        strStaus = "402"
+                        strStatus = "402"
                         GoTo ErrOut
                     End If
 
@@ -387,7 +387,7 @@ WHERE
                 WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 403 " & vbNewLine & ex.Message)
                 mStrFolCom = String.Empty
                 strMsg = "Error en lectura de cliente."
-                strStaus = "403"
+                strStatus = "403"
                 GoTo ErrOut
             End Try
 
@@ -403,13 +403,13 @@ WHERE
                 Else
                     mStrFolCom = String.Empty
                     strMsg = "Sistema no encontrado. Comuniquese a Soporte Zentrix."
-                    strStaus = "405"
+                    strStatus = "405"
                     GoTo ErrOut
                 End If
             Else
                 mStrFolCom = String.Empty
                 strMsg = "Error en lectura de sistemas."
-                strStaus = "406"
+                strStatus = "406"
                 GoTo ErrOut
             End If
 
@@ -427,13 +427,13 @@ WHERE
                 Else
                     mStrFolCom = String.Empty
                     strMsg = "Asesor no encontrado. Comuniquese a Soporte Zentrix."
-                    strStaus = "412"
+                    strStatus = "412"
                     GoTo ErrOut
                 End If
             Else
                 mStrFolCom = String.Empty
                 strMsg = "Error en lectura de asesores."
-                strStaus = "413"
+                strStatus = "413"
                 GoTo ErrOut
             End If
 
@@ -456,7 +456,7 @@ WHERE
 
                     ConnPellenoHse.Open()
 
-                    Dim QryCmd = "
+                    Dim strInsertSql = "
 IF EXISTS(SELECT PellenoHse_Cve FROM PellenoHse WHERE PellenoHse_Cve LIKE @PellenoHse_Cve )
 SELECT 1
 ELSE
@@ -473,7 +473,7 @@ SELECT 0
 END"
 
                     Dim xcms As New SqlCommand With {
-                        .CommandText = QryCmd,
+                        .CommandText = strInsertSql,
                         .Connection = ConnPellenoHse
                     }
 
@@ -558,32 +558,32 @@ END"
 
                 End Using
                 If intResult = 0 Then
-                    strStaus = "200"
+                    strStatus = "200"
                     strMsg = "Hoja de servicio generada correctamente."
                     mStrFolCom = mStrTipHojSer & mStrFolio
                 Else
-                    strStaus = "414"
+                    strStatus = "414"
                     strMsg = "Ya existe hoja de servicio registrada para esta solicitud."
                     mStrFolCom = mStrTipHojSer & mStrFolio
                 End If
 
             Catch ex As Exception
                 mStrFolCom = String.Empty
-                strStaus = "407"
+                strStatus = "407"
                 strMsg = "Error al registrar Hoja de Servicio //>> " & ex.Message
             End Try
         Catch ex As Exception
             mStrFolCom = String.Empty
-            strStaus = "408"
+            strStatus = "408"
             strMsg = "Error //>>" & ex.Message
         End Try
 
 ErrOut:
 
-        WriteLog(Reflection.MethodBase.GetCurrentMethod().Name & ": " & tipoHojaServicio & " // " & folioTicket & " // " & strStaus & " // " & strMsg)
+        WriteLog(Reflection.MethodBase.GetCurrentMethod().Name & ": " & tipoHojaServicio & " // " & folioTicket & " // " & strStatus & " // " & strMsg)
 
         Dim hsInfo As New TicketToHsJSON With {
-            .status = strStaus,
+            .status = strStatus,
             .folioTicket = folioTicket,
             .folioHojaServicio = mStrFolCom,
             .msg = strMsg
@@ -681,15 +681,15 @@ ErrOut:
     Public Function ValidateFolioCliente(folio As String, cliente As String, ip As String, stGUID As String)
 
         Dim mStrMsg As String = "Informacion inválida"
-        Dim mStrStaus As Boolean = False
+        Dim blnStatus As Boolean = False
         Dim strSql As String
-        Dim qT As New DataTable
+        Dim dtResult As New DataTable
 
         mIp = ip
         mStrGUID = stGUID
 
         If GetUrlTxtData() = False Then
-            mStrStaus = False
+            blnStatus = False
             WriteErrLog(Reflection.MethodBase.GetCurrentMethod().Name & ": 403 - URL.txt Error!!")
         Else
             Try
@@ -706,28 +706,28 @@ ErrOut:
                     strSql = String.Format("SELECT * FROM PellenoVta WHERE PellenoVta_Fol = {0} AND PellenoVta_Cli = {1}", folio, cliente)
 
                     Using xAdapter As New SqlDataAdapter(strSql, sqlConnection)
-                        xAdapter.Fill(qT)
+                        xAdapter.Fill(dtResult)
                     End Using
 
                     sqlConnection.Close()
 
-                    If qT.Rows.Count > 0 Then
+                    If dtResult.Rows.Count > 0 Then
                         mStrMsg = "Información válida"
-                        mStrStaus = True
+                        blnStatus = True
                     End If
 
                 End Using
 
             Catch ex As Exception
                 mStrMsg = "Error >>// " & ex.Message
-                mStrStaus = False
+                blnStatus = False
             End Try
         End If
         WriteLog(Reflection.MethodBase.GetCurrentMethod().Name & ": " & folio & " // " & cliente & mStrMsg)
 
         Dim info As New FolioClienteStatus With {
                     .mensaje = mStrMsg,
-                    .estatus = mStrStaus
+                    .estatus = blnStatus
                 }
 
         Return New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(info, Newtonsoft.Json.Formatting.Indented)))

@@ -104,23 +104,23 @@ Module VarsSubFunc
         dt = Trim_Datatable(dt)
         Return dt
     End Function
-    Public Sub WriteLog(strW As String)
+    Public Sub WriteLog(strMsg As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
             ' Logging never throws. A missing Logs folder, or mIp or mStrGUID still Nothing, loses
             ' the line silently.
             Using w As New IO.StreamWriter(mPathLogs + "WSDL_Pelleno.log", True)
-                w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
+                w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strMsg)
             End Using
         Catch ex As Exception
 
         End Try
     End Sub
-    Public Sub WriteErrLog(strW As String)
+    Public Sub WriteErrLog(strMsg As String)
         Try
             Dim strFecha As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss:fffffff")
             Using w As New IO.StreamWriter(mPathLogs + "WSDL_Pelleno_Errors.log", True)
-                w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strW)
+                w.WriteLine(strFecha + " >> /> SessionID: " + mStrGUID + " -- " + mIp.PadLeft(16) + " -- " + strMsg)
             End Using
         Catch ex As Exception
 
