@@ -30,12 +30,12 @@ namespace RenleTro
             {
                 mIP = GetIpAddress();
             }
-            catch (Exception ex)
+            catch
             {
                 mIP = string.Empty;
             }
             string sGUID = Guid.NewGuid().ToString();
-            WriteRequestLog(MethodBase.GetCurrentMethod().Name.ToString(), query + " / " + oficina, mIP, sGUID);
+            WriteRequestLog(MethodBase.GetCurrentMethod().Name, query + " / " + oficina, mIP, sGUID);
 
             RenleTro_Lib.PellenoUtils oUtils = new RenleTro_Lib.PellenoUtils();
 
@@ -63,12 +63,12 @@ namespace RenleTro
             {
                 mIP = GetIpAddress();
             }
-            catch (Exception ex)
+            catch
             {
                 mIP = string.Empty;
             }
             string sGUID = Guid.NewGuid().ToString();
-            WriteRequestLog(MethodBase.GetCurrentMethod().Name.ToString(), tipoHojaServicio + " / " + folioTicket + " / " + fecha + " / " + cliente + " / " + asesor + " / " + servicio + " / " + horas + " / " + trabajo + " / " + importe + " / " + nombreSolicitante + " / " + sistema, mIP, sGUID);
+            WriteRequestLog(MethodBase.GetCurrentMethod().Name, tipoHojaServicio + " / " + folioTicket + " / " + fecha + " / " + cliente + " / " + asesor + " / " + servicio + " / " + horas + " / " + trabajo + " / " + importe + " / " + nombreSolicitante + " / " + sistema, mIP, sGUID);
 
             RenleTro_Lib.PellenoUtils oUtils = new RenleTro_Lib.PellenoUtils();
 
@@ -96,12 +96,12 @@ namespace RenleTro
             {
                 mIP = GetIpAddress();
             }
-            catch (Exception ex)
+            catch
             {
                 mIP = string.Empty;
             }
             string sGUID = Guid.NewGuid().ToString();
-            WriteRequestLog(MethodBase.GetCurrentMethod().Name.ToString(), data, mIP, sGUID);
+            WriteRequestLog(MethodBase.GetCurrentMethod().Name, data, mIP, sGUID);
 
             RenleTro_Lib.PellenoUtils oUtils = new RenleTro_Lib.PellenoUtils();
 
@@ -129,12 +129,12 @@ namespace RenleTro
             {
                 mIP = GetIpAddress();
             }
-            catch (Exception ex)
+            catch
             {
                 mIP = string.Empty;
             }
             string sGUID = Guid.NewGuid().ToString();
-            WriteRequestLog(MethodBase.GetCurrentMethod().Name.ToString(), folio + " / " + cliente, mIP, sGUID);
+            WriteRequestLog(MethodBase.GetCurrentMethod().Name, folio + " / " + cliente, mIP, sGUID);
 
             RenleTro_Lib.PellenoUtils oUtils = new RenleTro_Lib.PellenoUtils();
 
@@ -208,9 +208,7 @@ namespace RenleTro
             ICryptoTransform cTransform = rDel.CreateEncryptor();
 
             // Return the encrypted data in a string
-            string sR;
-            sR = Convert.ToBase64String(cTransform.TransformFinalBlock(utfData, 0, utfData.Length));
-            return sR;
+            return Convert.ToBase64String(cTransform.TransformFinalBlock(utfData, 0, utfData.Length));
         }
 
         public static string Decrypt(string text, string password)
@@ -228,9 +226,7 @@ namespace RenleTro
             ICryptoTransform cTransform = rDel.CreateDecryptor();
 
             // Return the decrypted data in a string
-            string sR;
-            sR = Encoding.UTF8.GetString(cTransform.TransformFinalBlock(encrData, 0, encrData.Length));
-            return sR;
+            return Encoding.UTF8.GetString(cTransform.TransformFinalBlock(encrData, 0, encrData.Length));
         }
     }
 

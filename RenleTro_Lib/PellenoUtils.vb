@@ -38,7 +38,7 @@ Public Class PellenoUtils
 
             Dim aOfi As String() = strOficina.Split(",")
             For Each s In aOfi
-                qOfi = qOfi & "PellenoCli_Ofi LIKE '%" & s.ToString.PadLeft(3, "0") & "%' OR "
+                qOfi = qOfi & "PellenoCli_Ofi LIKE '%" & s.PadLeft(3, "0") & "%' OR "
             Next
 
             qOfi = qOfi.Remove(qOfi.Length - 4, 4) & " OR PellenoCLi_Ofi LIKE '000'"
@@ -88,7 +88,7 @@ Public Class PellenoUtils
                         qOfi = String.Empty
 
                         For Each s In aOfi
-                            qOfi = qOfi & "oficina LIKE '%" & s.ToString.PadLeft(3, "0") & "%' OR "
+                            qOfi = qOfi & "oficina LIKE '%" & s.PadLeft(3, "0") & "%' OR "
                         Next
 
                         qOfi = qOfi.Remove(qOfi.Length - 4, 4) & " OR oficina LIKE '000'"
@@ -245,7 +245,7 @@ ErrOut:
         Dim mstrHor = horas
 
         If Not String.IsNullOrEmpty(trabajo) Then
-            strTrab = trabajo.ToString.ToUpper
+            strTrab = trabajo.ToUpper
         Else
             strTrab = trabajo
         End If
@@ -253,7 +253,7 @@ ErrOut:
         Dim mStrImporte = importe
 
         If Not String.IsNullOrEmpty(nombreSolicitante) Then
-            mStrNomSol = nombreSolicitante.ToString.ToUpper
+            mStrNomSol = nombreSolicitante.ToUpper
         Else
             mStrNomSol = nombreSolicitante
         End If
@@ -309,10 +309,10 @@ ErrOut:
 
             ' Get Cliente data ==============================================================================================================
 
-            strDBName = "BDOpe_" & mStrSqlLic & "_" & ((Date.Now.Year).ToString)
+            strDBName = "BDOpe_" & mStrSqlLic & "_" & Date.Now.Year.ToString
 
             If DatabaseExists(strDBName) = False Then
-                strDBName = "BDOpe_" & mStrSqlLic & "_" & ((Date.Now.Year) - 1).ToString
+                strDBName = "BDOpe_" & mStrSqlLic & "_" & (Date.Now.Year - 1).ToString
                 mStrBDOpeConn = "Server=" & mStrSvrPellenoSQL & ";uid=" & mStrSqlUsr & ";pwd=" & mStrSqlPas & ";database=" & strDBName & ";Connection Timeout=30"
                 If DatabaseExists(strDBName) = False Then
                     mStrFolCom = String.Empty
@@ -393,7 +393,6 @@ WHERE
 
             ' Get Sistema ===================================================================================================================
 
-            dtPellenoSis = New DataTable
             dtPellenoSis = GetSisDT()
 
             If dtPellenoSis.Rows.Count > 0 Then
@@ -415,7 +414,6 @@ WHERE
 
             ' Get Asesor ====================================================================================================================
 
-            dtPellenoAse = New DataTable
             dtPellenoAse = GetAseDT()
 
             If dtPellenoAse.Rows.Count > 0 Then

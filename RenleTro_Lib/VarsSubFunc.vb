@@ -151,7 +151,6 @@ Module VarsSubFunc
         Try
             Dim sqlStr As String
             Dim sqlCmd As SqlCommand
-            Dim hasRows As Boolean
 
             connectionString = "Server=" + mStrSvrPellenoSQL + ";uid=" + mStrSqlUsr + ";pwd=" + mStrSqlPas
             sqlStr = "select name from master.sys.databases where name=@name"
@@ -163,8 +162,7 @@ Module VarsSubFunc
             sqlConn.Open()
             ' Any failure, including an unreachable server, also gives False, so False does not
             ' tell a missing database from a failed check.
-            hasRows = sqlCmd.ExecuteReader().HasRows
-            DatabaseExists = hasRows
+            DatabaseExists = sqlCmd.ExecuteReader().HasRows
             sqlConn.Close()
         Catch ex As Exception
             Return False
